@@ -100,8 +100,8 @@ Module Module1
     '=======================================================
     Public Function GetMD5(s As String, n_Len As Integer) As String
         Dim s_CharSet = "utf-8"
-        Dim Md5 As Security.Cryptography.MD5
-        Md5 = New Security.Cryptography.MD5CryptoServiceProvider
+        Dim Md5 As System.Security.Cryptography.MD5
+        Md5 = New System.Security.Cryptography.MD5CryptoServiceProvider
         Dim Bytes As Byte()
         Bytes = Md5.ComputeHash(System.Text.Encoding.GetEncoding(s_CharSet).GetBytes(s))
         Dim Result As New System.Text.StringBuilder(32)

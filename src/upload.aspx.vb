@@ -128,11 +128,11 @@ Partial Public Class upload_aspx
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim sAct As String
 
+        sAction = UCase(Trim(Request.QueryString("action")))
+
         If InitUpload() = False Then
             Exit Sub
         End If
-
-        sAction = UCase(Trim(Request.QueryString("action")))
 
         If DoCreateNewDir() = False Then
             Exit Sub
@@ -721,6 +721,12 @@ Partial Public Class upload_aspx
         DoCreateNewDir = True
     End Function
 
+    Private Sub CreateFolder(ByVal s_Folder As String)
+        Directory.CreateDirectory(sUploadDir & s_Folder)
+        sUploadDir = sUploadDir & s_Folder & Path.DirectorySeparatorChar
+        sContentPath = sContentPath & s_Folder & "/"
+    End Sub
+
     Private Sub DoCreateNewDateDir()
         Dim sDateDir
         Dim aArray
@@ -1204,7 +1210,7 @@ Partial Public Class upload_aspx
     End Function
 
 
-    Private Function GetPreferencesSize(ByVal data As String, ByVal preflist) As Integer
+    Private Function GetPreferencesSize(ByVal data As String, ByVal preflist As Object) As Integer
         Dim sKey As String
         Dim i
         For i = 0 To preflist.SectionPreferences.Count - 1
@@ -1216,7 +1222,7 @@ Partial Public Class upload_aspx
 
     End Function
 
-    Private Function GetPreferencesExt(ByVal data As String, ByVal preflist) As String
+    Private Function GetPreferencesExt(ByVal data As String, ByVal preflist As Object) As String
         Dim sKey As String
         Dim i
         For i = 0 To preflist.SectionPreferences.Count - 1
@@ -1389,8 +1395,8 @@ Partial Public Class upload_aspx
             sUploadDir = Server.MapPath(sUploadDir)
         End If
 
-        If Right(sUploadDir, 1) <> "\" Then
-            sUploadDir = sUploadDir & "\"
+        If Right(sUploadDir, 1) <> Path.DirectorySeparatorChar Then
+            sUploadDir = sUploadDir & Path.DirectorySeparatorChar
         End If
 
         Dim preferenceName As String
@@ -1837,7 +1843,7 @@ Partial Public Class upload_aspx
                 If webDir.Exists Then
                     webDir = webDir.Parent
                     If webDir.Exists And File.Exists(Path.Combine(webDir.FullName, "valrelio.config")) Then
-                        dataBasePath = Path.Combine(webDir.FullName, "data\valrelio-default")
+                        dataBasePath = Path.Combine(webDir.FullName, "data", "valrelio-default")
                     End If
                 End If
             End If
@@ -1845,7 +1851,7 @@ Partial Public Class upload_aspx
         If dataBasePath = String.Empty Then
             dataBasePath = System.AppDomain.CurrentDomain.BaseDirectory
         End If
-        Dim uploadPath As Object = GetValrelioEWebEditorContentPath().Replace("/", "\")
+        Dim uploadPath As Object = GetValrelioEWebEditorContentPath().Replace("/", Path.DirectorySeparatorChar)
         Dim path33 As Object = Path.Combine(dataBasePath, uploadPath)
 
         If Not (Directory.Exists(path33)) Then
