@@ -1,0 +1,1 @@
+<%@ Page Language="C#" ValidateRequest="false" AutoEventWireup="false" Inherits="eWebEditorServer.upload_aspx" %>

@@ -1,0 +1,46 @@
+<Collection("site")>
+Public Class SaveTests
+    Private ReadOnly _site As SiteFixture
+    Private ReadOnly _image As Byte()
+
+    Public Sub New(ByVal site As SiteFixture)
+        _site = site
+        _image = File.ReadAllBytes(Path.Combine(site.Root, "tests", "data", "image.png"))
+    End Sub
+
+    <Fact>
+    Public Sub Save_StoresWatermarkedImageAndThumbnail()
+        Dim answer As String = _site.Upload("action=save&type=image&style=standard", "image.png", _image)
+
+        Dim saved As Match = Regex.Match(answer, "parent\.UploadSaved\('([^']+)','([^']+)'\)")
+        Assert.True(saved.Success, answer)
+        Dim stored As Byte() = _site.Fetch(saved.Groups(1).Value)
+        Dim thumb As Byte() = _site.Fetch(saved.Groups(2).Value)
+        Assert.NotEqual(_image, stored)
+        Assert.Equal(ImageSize(_image), ImageSize(stored))
+        Assert.Equal((120, 80), ImageSize(thumb))
+    End Sub
+
+    <Fact>
+    Public Sub Local_AnswersPlainUrlOfUnchangedFileInLocalFolder()
+        Dim answer As String = _site.Upload("action=local&type=local&style=standard", "image.png", _image)
+
+        Assert.Matches("^/platform/apps/editor/uploadfile/\d{6}/local/\d+\.png$", answer)
+        Assert.Equal(_image, _site.Fetch(answer))
+    End Sub
+
+    <Theory>
+    <InlineData("standard", "tool.exe", 10, "ext")>
+    <InlineData("nosuch", "image.png", 10, "style")>
+    <InlineData("standard", "image.png", 2049 * 1024, "size")>
+    Public Sub Save_RejectsWhatTheStyleDoesNotAllow(ByVal style As String, ByVal fileName As String, ByVal size As Integer, ByVal reason As String)
+        Dim answer As String = _site.Upload("action=save&type=image&style=" & style, fileName, New Byte(size - 1) {})
+
+        Assert.Contains("parent.UploadError('" & reason & "')", answer)
+    End Sub
+
+    ''' <summary>Width and height from a PNG's header.</summary>
+    Public Shared Function ImageSize(ByVal png As Byte()) As (Integer, Integer)
+        Return (IPAddress.NetworkToHostOrder(BitConverter.ToInt32(png, 16)), IPAddress.NetworkToHostOrder(BitConverter.ToInt32(png, 20)))
+    End Function
+End Class
