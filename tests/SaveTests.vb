@@ -5,7 +5,7 @@ Public Class SaveTests
 
     Public Sub New(ByVal site As SiteFixture)
         _site = site
-        _image = File.ReadAllBytes(Path.Combine(site.Root, "tests", "data", "image.png"))
+        _image = site.Image
     End Sub
 
     <Fact>

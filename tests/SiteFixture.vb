@@ -8,6 +8,8 @@ Public Class SiteFixture
     Public Const AppPath As String = "/platform/apps/editor"
     Public ReadOnly Root As String
     Public ReadOnly Client As HttpClient
+    ''' <summary>A 300 x 200 PNG.</summary>
+    Public ReadOnly Image As Byte()
     Private ReadOnly _site As Process
 
     Public Sub New()
@@ -15,6 +17,7 @@ Public Class SiteFixture
         Do Until File.Exists(Path.Combine(Root, "start.sh"))
             Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
         Loop
+        Image = File.ReadAllBytes(Path.Combine(Root, "tests", "data", "image.png"))
         Dim listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
         listener.Start()
         Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
@@ -27,7 +30,7 @@ Public Class SiteFixture
                 If Client.GetAsync(AppPath & "/aspx/upload.aspx").Result.IsSuccessStatusCode Then Exit Do
             Catch ex As AggregateException
             End Try
-            If Now > deadline Then Throw New TimeoutException("the site did not start")
+            If _site.HasExited OrElse Now > deadline Then Throw New TimeoutException("the site did not start")
             Threading.Thread.Sleep(500)
         Loop
     End Sub
@@ -37,6 +40,13 @@ Public Class SiteFixture
         Dim form As New MultipartFormDataContent()
         form.Add(New ByteArrayContent(data), "uploadfile", fileName)
         Return Client.PostAsync(AppPath & "/aspx/upload.aspx?" & query, form).Result.Content.ReadAsStringAsync().Result
+    End Function
+
+    ''' <summary>The URL in the answer's parent.UploadSaved call.</summary>
+    Public Shared Function SavedUrl(ByVal answer As String) As String
+        Dim saved As Match = Regex.Match(answer, "parent\.UploadSaved\('([^']+)'")
+        Assert.True(saved.Success, answer)
+        Return saved.Groups(1).Value
     End Function
 
     Public Function Fetch(ByVal url As String) As Byte()
