@@ -1,32 +1,30 @@
 <Collection("site")>
 Public Class SaveTests
     Private ReadOnly _site As SiteFixture
-    Private ReadOnly _image As Byte()
 
     Public Sub New(ByVal site As SiteFixture)
         _site = site
-        _image = site.Image
     End Sub
 
     <Fact>
     Public Sub Save_StoresWatermarkedImageAndThumbnail()
-        Dim answer As String = _site.Upload("action=save&type=image&style=standard", "image.png", _image)
+        Dim answer As String = _site.Upload("action=save&type=image&style=standard", "image.png", _site.Image)
 
         Dim saved As Match = Regex.Match(answer, "parent\.UploadSaved\('([^']+)','([^']+)'\)")
         Assert.True(saved.Success, answer)
         Dim stored As Byte() = _site.Fetch(saved.Groups(1).Value)
         Dim thumb As Byte() = _site.Fetch(saved.Groups(2).Value)
-        Assert.NotEqual(_image, stored)
-        Assert.Equal(ImageSize(_image), ImageSize(stored))
+        Assert.NotEqual(_site.Image, stored)
+        Assert.Equal(ImageSize(_site.Image), ImageSize(stored))
         Assert.Equal((120, 80), ImageSize(thumb))
     End Sub
 
     <Fact>
     Public Sub Local_AnswersPlainUrlOfUnchangedFileInLocalFolder()
-        Dim answer As String = _site.Upload("action=local&type=local&style=standard", "image.png", _image)
+        Dim answer As String = _site.Upload("action=local&type=local&style=standard", "image.png", _site.Image)
 
         Assert.Matches("^/platform/apps/editor/uploadfile/\d{6}/local/\d+\.png$", answer)
-        Assert.Equal(_image, _site.Fetch(answer))
+        Assert.Equal(_site.Image, _site.Fetch(answer))
     End Sub
 
     <Theory>

@@ -44,9 +44,15 @@ Namespace GTP.Services.FileService.Core.Client
         Private Const STORE_FOLDER As String = "FileStore"
         Private Shared ReadOnly IndexLock As New Object()
 
+        Private Shared ReadOnly Property StoreFolder As String
+            Get
+                Return Path.Combine(HttpRuntime.AppDomainAppPath, STORE_FOLDER)
+            End Get
+        End Property
+
         Private Shared ReadOnly Property IndexFile As String
             Get
-                Return Path.Combine(HttpRuntime.AppDomainAppPath, STORE_FOLDER, "index.txt")
+                Return Path.Combine(StoreFolder, "index.txt")
             End Get
         End Property
 
@@ -56,8 +62,8 @@ Namespace GTP.Services.FileService.Core.Client
             Dim data As New UploadFileDataInfo With {.Id = Guid.NewGuid().ToString("N"), .ViewGuid = Guid.NewGuid().ToString("N"), .EditGuid = Guid.NewGuid().ToString("N")}
             Dim storedName As String = data.ViewGuid & Path.GetExtension(parameter.FileName)
             SyncLock IndexLock
-                Directory.CreateDirectory(Path.GetDirectoryName(IndexFile))
-                File.Copy(parameter.FileName, Path.Combine(Path.GetDirectoryName(IndexFile), storedName))
+                Directory.CreateDirectory(StoreFolder)
+                File.Copy(parameter.FileName, Path.Combine(StoreFolder, storedName))
                 File.AppendAllText(IndexFile, String.Join("|", data.Id, data.ViewGuid, data.EditGuid, storedName) & vbLf)
             End SyncLock
             result.Data = data
