@@ -1686,6 +1686,7 @@ Partial Public Class upload_aspx
 
     '抓取远程文件并保存
     Private Function SaveRemoteFile(ByVal s_LocalFileName, ByVal s_RemoteFileUrl)
+        On Error Resume Next
         Dim resF As HttpWebResponse
         Dim reqF As HttpWebRequest
         Dim bytesReceived(32768) As Byte

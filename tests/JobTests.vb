@@ -8,7 +8,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Remote_StoresEachForeignImageOnceAndLeavesTheSitesOwn()
+    Public Sub Remote_StoresEachForeignImageOnceAndLeavesTheSitesOwnAndTheFailedOnes()
         Dim served As Integer = 0
         Dim listener As New HttpListener()
         listener.Prefixes.Add("http://127.0.0.2:80/")
@@ -17,13 +17,17 @@ Public Class JobTests
             Sub()
                 Do
                     Dim context As HttpListenerContext = listener.GetContext()
-                    Threading.Interlocked.Increment(served)
-                    context.Response.OutputStream.Write(_site.Image, 0, _site.Image.Length)
+                    If context.Request.Url.AbsolutePath = "/missing.png" Then
+                        context.Response.StatusCode = 404
+                    Else
+                        Threading.Interlocked.Increment(served)
+                        context.Response.OutputStream.Write(_site.Image, 0, _site.Image.Length)
+                    End If
                     context.Response.Close()
                 Loop
             End Sub)
         Try
-            Dim html As String = "<img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.1/b.png"">"
+            Dim html As String = "<img src=""http://127.0.0.2/missing.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.1/b.png"">"
             Dim form As New FormUrlEncodedContent({New KeyValuePair(Of String, String)("eWebEditor_UploadText", html)})
             Dim answer As String = _site.Client.PostAsync(SiteFixture.AppPath & "/aspx/upload.aspx?action=remote&type=remote&style=standard", form).Result.Content.ReadAsStringAsync().Result
 
@@ -32,6 +36,7 @@ Public Class JobTests
             Assert.Equal(2, stored.Count)
             Assert.Equal(stored(0).Value, stored(1).Value)
             Assert.Contains("<img src=""http://127.0.0.1/b.png"">", text)
+            Assert.StartsWith("<img src=""http://127.0.0.2/missing.png"">", text)
             Assert.Equal(1, served)
             Assert.Equal((300, 200), SaveTests.ImageSize(_site.Fetch(stored(0).Groups(1).Value)))
         Finally
