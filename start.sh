@@ -5,7 +5,7 @@
 set -eu
 port=${1:-8080}
 root=$(cd "$(dirname "$0")" && pwd)
-run=/tmp/ewebeditor-site-$port
+run=/tmp/editor-site-$port
 rm -rf "$run" && mkdir -p "$run"
 cat > "$run/nginx.conf" <<CONF
 user root;
@@ -24,6 +24,7 @@ http {
     location / {
       include /etc/nginx/fastcgi_params;
       fastcgi_param PATH_INFO "";
+      fastcgi_param HTTP_HOST \$http_host;
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_pass unix:$run/mono.sock;
     }

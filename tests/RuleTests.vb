@@ -45,6 +45,10 @@ Public Class RuleTests
 
         Dim forged As String = _site.Upload(SignedStyle & Signed("1||||||sa/dir||", "another-key"), "image.png", _site.Image)
         Assert.DoesNotContain("/sa/dir/", SiteFixture.SavedUrl(forged))
+
+        Dim full As String = SiteFixture.SavedUrl(_site.Upload(SignedStyle & Signed("||||2||||"), "image.png", _site.Image))
+        Assert.StartsWith("HTTP://" & _site.Client.BaseAddress.Authority & SiteFixture.AppPath & "/uploadfile/", full)
+        Assert.Equal((300, 200), SaveTests.ImageSize(_site.Fetch(full)))
     End Sub
 
     ''' <summary>sparams for the sapi style: GetMD5(key &amp; params, 16) &amp; "|" &amp; params.</summary>
