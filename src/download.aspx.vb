@@ -32,6 +32,11 @@ Public Class download_aspx
         Dim result As String = Nothing
         '下载文件
         result = fileService.DownloadFile(Request, errCode)
+        '没有下载地址时返回 404
+        If errCode <> 0 Or result Is Nothing Then
+            Response.StatusCode = 404
+            Exit Sub
+        End If
         '跳转
         Response.Redirect(result)
     End Sub

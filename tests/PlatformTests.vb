@@ -26,7 +26,7 @@ Public Class PlatformTests
         Dim saved As Match = SaveToFileService()
 
         Dim response As HttpResponseMessage = _site.Client.GetAsync(saved.Groups(1).Value & Guid.NewGuid().ToString("N") & saved.Groups(3).Value).Result
-        Assert.False(response.IsSuccessStatusCode)
+        Assert.Equal(HttpStatusCode.NotFound, response.StatusCode)
     End Sub
 
     <Fact>
