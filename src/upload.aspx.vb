@@ -183,6 +183,7 @@ Partial Public Class upload_aspx
             Exit Sub
         End If
 
+        sOriginalFileName = Replace(sOriginalFileName, "\", "\\")
         sOriginalFileName = Replace(sOriginalFileName, "'", "\'")
         sOriginalFileName = Replace(sOriginalFileName, """", "\""")
 
@@ -687,6 +688,10 @@ Partial Public Class upload_aspx
         End If
 
         Response.Write("<html><head><meta http-equiv='Content-Type' content='text/html; charset=utf-8'></head><body><title>eWebEditor</title><input type=hidden id=UploadText value=""" & inHTML(sHTML) & """>" & "</body></html>")
+
+        sOriginalFileName = Replace(sOriginalFileName, "\", "\\")
+        sOriginalFileName = Replace(sOriginalFileName, "'", "\'")
+        sOriginalFileName = Replace(sOriginalFileName, """", "\""")
 
         OutScript("parent.setHTML(document.getElementById('UploadText').value);try{parent.addUploadFile('" & sOriginalFileName & "', '" & sPathFileName & "');} catch(e){} parent.remoteUploadOK();")
     End Sub
@@ -1693,6 +1698,7 @@ Partial Public Class upload_aspx
         Dim s_F As Stream
         Dim fsF As FileStream
         Dim numBytesRead As Integer
+        Dim nBytesSaved As Long
         Dim bTooBig As Boolean
         bTooBig = False
         '定义返回值
@@ -1706,8 +1712,10 @@ Partial Public Class upload_aspx
             s_F = resF.GetResponseStream()
             fsF = New FileStream(sUploadDir & s_LocalFileName, FileMode.Create, FileAccess.Write)
             numBytesRead = s_F.Read(bytesReceived, 0, 32768)
-            While numBytesRead > 0
+            While numBytesRead > 0 And Err.Number = 0 And bTooBig = False
                 fsF.Write(bytesReceived, 0, numBytesRead)
+                nBytesSaved = nBytesSaved + numBytesRead
+                bTooBig = nBytesSaved > nAllowSize * 1024
                 numBytesRead = s_F.Read(bytesReceived, 0, 32768)
             End While
 
@@ -1722,6 +1730,7 @@ Partial Public Class upload_aspx
             SaveRemoteFile = True
         Else
             Err.Clear()
+            DelFile(sUploadDir & s_LocalFileName)
         End If
 
     End Function

@@ -27,17 +27,18 @@ Public Class JobTests
                 Loop
             End Sub)
         Try
-            Dim html As String = "<img src=""http://127.0.0.2/missing.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.1/b.png"">"
+            Dim html As String = "<img src=""http://127.0.0.2/missing.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.2/a.png""><img src=""http://127.0.0.1/b.png""><img src=""http://127.0.0.2/it's.png"">"
             Dim form As New FormUrlEncodedContent({New KeyValuePair(Of String, String)("eWebEditor_UploadText", html)})
             Dim answer As String = _site.Client.PostAsync(SiteFixture.AppPath & "/aspx/upload.aspx?action=remote&type=remote&style=standard", form).Result.Content.ReadAsStringAsync().Result
 
             Dim text As String = WebUtility.HtmlDecode(Regex.Match(answer, "id=UploadText value=""([^""]*)""").Groups(1).Value)
             Dim stored As MatchCollection = Regex.Matches(text, "src=""(/platform/apps/editor/uploadfile/\d{6}/remote/\d+\.png)""")
-            Assert.Equal(2, stored.Count)
+            Assert.Equal(3, stored.Count)
             Assert.Equal(stored(0).Value, stored(1).Value)
             Assert.Contains("<img src=""http://127.0.0.1/b.png"">", text)
             Assert.StartsWith("<img src=""http://127.0.0.2/missing.png"">", text)
-            Assert.Equal(1, served)
+            Assert.Equal(2, served)
+            Assert.Contains("parent.addUploadFile('a.png|it\'s.png', ", answer)
             Assert.Equal((300, 200), SaveTests.ImageSize(_site.Fetch(stored(0).Groups(1).Value)))
         Finally
             listener.Close()
