@@ -546,18 +546,21 @@ Partial Public Class upload_aspx
                 Select Case nSLTCheckFlag
                     Case 0
                         If aOldW <= nSLTMinSize Then
+                            Img.Dispose()
                             Return aResult
                         End If
                         aTempW = nSLTOkSize
                         aTempH = nSLTOkSize / aOldW * aOldH
                     Case 1
                         If aOldH <= nSLTMinSize Then
+                            Img.Dispose()
                             Return aResult
                         End If
                         aTempH = nSLTOkSize
                         aTempW = nSLTOkSize / aOldH * aOldW
                     Case 2
                         If aOldW <= nSLTMinSize And aOldH <= nSLTMinSize Then
+                            Img.Dispose()
                             Return aResult
                         End If
                         If aOldW > aOldH Then
@@ -598,7 +601,7 @@ Partial Public Class upload_aspx
                 g.Dispose()
                 Map.Dispose()
 
-            Case 1
+            Case 1, 2
                 If IsObjInstalled("Persits.Jpeg") = False Then
                     Return aResult
                 End If
@@ -638,7 +641,7 @@ Partial Public Class upload_aspx
                 Jpeg.Save(s_Path & s_SmallFile)
                 Jpeg = Nothing
         End Select
-        aResult = True
+        aResult = (Err.Number = 0)
         makeImageSLT = aResult
 
     End Function
@@ -1135,7 +1138,10 @@ Partial Public Class upload_aspx
                 End If
             End If
 
-            '如果生成的文件名存在
+            '如果生成的文件名存在，先改用随机文件名
+            If IsFileExists(sUploadDir & sFileName) = True Then
+                sFileName = sTmpFileName & "." & s_Ext
+            End If
             If IsFileExists(sUploadDir & sFileName) = True Then
                 '返回一个随机文件名
                 GetRndFileName = GetRndFileName(s_Ext)

@@ -20,13 +20,20 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub Names_KeepTheOriginalAndNumberTheSameName()
+    Public Sub Names_KeepTheOriginalAndNumberOrRenameTheSameName()
         Dim name As String = "n" & Guid.NewGuid().ToString("N")
         Dim urls As String() = Enumerable.Range(0, 3).Select(Function(i) SiteFixture.SavedUrl(_site.Upload("action=save&type=file&style=original", name & ".txt", {1, 2, 3}))).ToArray()
 
         Assert.EndsWith("/" & name & ".txt", urls(0))
         Assert.EndsWith("/" & name & "_1.txt", urls(1))
         Assert.EndsWith("/" & name & "_2.txt", urls(2))
+
+        _site.WithStyle("samename", New Dictionary(Of Integer, String) From {{68, "1"}, {87, ""}},
+            Sub()
+                Dim save As Func(Of String) = Function() SiteFixture.SavedUrl(_site.Upload("action=save&type=file&style=samename", name & ".txt", {1, 2, 3}))
+                Assert.EndsWith("/" & name & ".txt", save())
+                Assert.Matches("/\d+\.txt$", save())
+            End Sub)
     End Sub
 
     <Fact>

@@ -27,6 +27,17 @@ Public Class SaveTests
         Assert.Equal(_site.Image, _site.Fetch(answer))
     End Sub
 
+    <Fact>
+    Public Sub Save_KeepsTheImageWhenTheStylesObjectMakesNoThumbnail()
+        ' Object 2 is a COM component, which Mono lacks.
+        _site.WithStyle("object2", New Dictionary(Of Integer, String) From {{38, "2"}, {69, "2"}},
+            Sub()
+                Dim answer As String = _site.Upload("action=save&type=image&style=object2", "image.png", _site.Image)
+                Assert.Contains("','')", answer)
+                Assert.Equal(_site.Image, _site.Fetch(SiteFixture.SavedUrl(answer)))
+            End Sub)
+    End Sub
+
     <Theory>
     <InlineData("standard", "tool.exe", 10, "ext")>
     <InlineData("nosuch", "image.png", 10, "style")>

@@ -58,6 +58,23 @@ Public Class SiteFixture
         Return Path.Combine(Root, "src", url.Substring(AppPath.Length + 1))
     End Function
 
+    ''' <summary>Runs a step while config.aspx also holds the style name: the standard style with the given items changed.</summary>
+    Public Sub WithStyle(ByVal name As String, ByVal items As Dictionary(Of Integer, String), ByVal [step] As Action)
+        Dim config As String = Path.Combine(Root, "src", "aspx", "config.aspx")
+        Dim given As String = File.ReadAllText(config)
+        Dim item As String() = Regex.Match(given, "'Style = ""(standard\|\|\|.*)""").Groups(1).Value.Split("|||")
+        item(0) = name
+        For Each change As KeyValuePair(Of Integer, String) In items
+            item(change.Key) = change.Value
+        Next
+        File.WriteAllText(config, given.Replace("*/ %>", "'Style = """ & String.Join("|||", item) & """" & vbLf & "*/ %>"))
+        Try
+            [step]()
+        Finally
+            File.WriteAllText(config, given)
+        End Try
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         _site.Kill(True)
         _site.WaitForExit()
