@@ -13,6 +13,7 @@ Public Class Preference
     Private _errCode                        As Int32
 
     Private _initialized                    As Boolean
+    Private _sectionID                      As String
 
     Public Sub New()
         _errCode = 0
@@ -20,9 +21,11 @@ Public Class Preference
     End Sub
 
     Private Sub [Init](ByVal sectionID As String)
-        If _initialized Then
+        If _initialized And sectionID = _sectionID Then
             Return
         End If
+        _errCode = 0
+        _sectionID = sectionID
 
         Try
             ' Get the gtpPreference

@@ -377,6 +377,7 @@ Partial Public Class upload_aspx
         Select Case nSLTSYObject
             Case 0 'asp.net
                 Dim Img = Image.FromFile(s_Path & s_File)
+                Dim oFormat As ImageFormat = Img.RawFormat
                 sMaxWidth = Img.Width
                 sMaxHeigth = Img.Height
 
@@ -434,7 +435,7 @@ Partial Public Class upload_aspx
 
                 g.Dispose()
                 Img.Dispose()
-                Map.Save(s_Path & s_File)
+                Map.Save(s_Path & s_File, oFormat)
                 Map.Dispose()
 
             Case 1, 2
