@@ -183,9 +183,7 @@ Partial Public Class upload_aspx
             Exit Sub
         End If
 
-        sOriginalFileName = Replace(sOriginalFileName, "\", "\\")
-        sOriginalFileName = Replace(sOriginalFileName, "'", "\'")
-        sOriginalFileName = Replace(sOriginalFileName, """", "\""")
+        sOriginalFileName = inJS(sOriginalFileName)
 
         sAfterSLTFileName = getSmallImageFile(sSaveFileName)
 
@@ -693,9 +691,7 @@ Partial Public Class upload_aspx
 
         Response.Write("<html><head><meta http-equiv='Content-Type' content='text/html; charset=utf-8'></head><body><title>eWebEditor</title><input type=hidden id=UploadText value=""" & inHTML(sHTML) & """>" & "</body></html>")
 
-        sOriginalFileName = Replace(sOriginalFileName, "\", "\\")
-        sOriginalFileName = Replace(sOriginalFileName, "'", "\'")
-        sOriginalFileName = Replace(sOriginalFileName, """", "\""")
+        sOriginalFileName = inJS(sOriginalFileName)
 
         OutScript("parent.setHTML(document.getElementById('UploadText').value);try{parent.addUploadFile('" & sOriginalFileName & "', '" & sPathFileName & "');} catch(e){} parent.remoteUploadOK();")
     End Sub
@@ -1762,6 +1758,14 @@ Partial Public Class upload_aspx
         s = Replace(s, ">", "&gt;")
         s = Replace(s, """", "&quot;")
         inHTML = s
+    End Function
+
+    Private Function inJS(ByVal sText)
+        Dim s
+        s = Replace(sText, "\", "\\")
+        s = Replace(s, "'", "\'")
+        s = Replace(s, """", "\""")
+        inJS = s
     End Function
 
     Private Function IsInt(ByVal sText) As Boolean
