@@ -3,8 +3,8 @@ Imports System.IO
 
 Public Class Preference
 
-    Private Const PREF_FERENCE              As String = "GTP.Services.Preference"
-    Private Const PREF_FERENCE_INTERFACE    As String = "GTP.Services.Preference.Interface"
+    Private Const PREFERENCE                As String = "GTP.Services.Preference"
+    Private Const PREFERENCE_INTERFACE      As String = "GTP.Services.Preference.Interface"
     Private Const PREFERENCE_FACTORY        As String = "GTP.Services.Preference.PreferenceFactory"
     Private Const GET_PLAT_PREFERENCE       As String = "GetPlatPreference"
 
@@ -29,7 +29,7 @@ Public Class Preference
 
         Try
             ' Get the gtpPreference
-            _preference = System.AppDomain.CurrentDomain.Load(PREF_FERENCE_INTERFACE)
+            _preference = System.AppDomain.CurrentDomain.Load(PREFERENCE_INTERFACE)
             If _preference Is Nothing Then
                 _errCode = 102
                 Return

@@ -163,7 +163,7 @@ Partial Public Class upload_aspx
         Dim sLSResult As Boolean
         Dim sAfterSLTFileName As String
         Dim sSmallImagePath As String
-        Dim sBigImagePath As String
+        Dim sSmallImageScript As String
         Dim nResult As Integer
 
         Response.Write("<html><head><title>eWebEditor</title><meta http-equiv='Content-Type' content='text/html; charset=utf-8'></head><body>")
@@ -188,7 +188,7 @@ Partial Public Class upload_aspx
         sAfterSLTFileName = getSmallImageFile(sSaveFileName)
 
         sSmallImagePath = ""
-        sBigImagePath = ""
+        sSmallImageScript = ""
 
         If makeImageSLT(sUploadDir, sSaveFileName, sAfterSLTFileName) = True Then
             Select Case nSLTMode
@@ -196,12 +196,12 @@ Partial Public Class upload_aspx
                     makeImageSY(sUploadDir, sAfterSLTFileName)
                     makeImageSY(sUploadDir, sSaveFileName)
                     sSmallImagePath = sContentPath & sAfterSLTFileName
-                    sBigImagePath = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
+                    sSmallImageScript = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
                 Case 1
                     makeImageSY(sUploadDir, sAfterSLTFileName)
                     makeImageSY(sUploadDir, sSaveFileName)
                     sSmallImagePath = sContentPath & sAfterSLTFileName
-                    sBigImagePath = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
+                    sSmallImageScript = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
                     sSmallImagePath = ""
                 Case 2  '只保存有水印的小图
                     makeImageSY(sUploadDir, sAfterSLTFileName)
@@ -228,10 +228,10 @@ Partial Public Class upload_aspx
                     OutErr(nResult)
                     Exit Sub
                 End If
-                sBigImagePath = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
+                sSmallImageScript = "try{obj.addUploadFile('" & sOriginalFileName & "', '" & sSmallImagePath & "');} catch(e){} "
             End If
         End If
-        OutScript("var obj=parent.EWIN;try{obj.addUploadFile('" & sOriginalFileName & "', '" & sPathFileName & "');} catch(e){} " & sBigImagePath & "parent.UploadSaved('" & sPathFileName & "','" & sSmallImagePath & "');")
+        OutScript("var obj=parent.EWIN;try{obj.addUploadFile('" & sOriginalFileName & "', '" & sPathFileName & "');} catch(e){} " & sSmallImageScript & "parent.UploadSaved('" & sPathFileName & "','" & sSmallImagePath & "');")
 
     End Sub
 
@@ -359,7 +359,7 @@ Partial Public Class upload_aspx
 
     '图片的水印
     Private Sub makeImageSY(ByVal s_Path As String, ByVal s_File As String)
-        Dim sMaxWidth, sMaxHeigth
+        Dim sMaxWidth, sMaxHeight
         Dim sx, sy
         Dim Jpeg2
 
@@ -377,7 +377,7 @@ Partial Public Class upload_aspx
                 Dim Img = Image.FromFile(s_Path & s_File)
                 Dim oFormat As ImageFormat = Img.RawFormat
                 sMaxWidth = Img.Width
-                sMaxHeigth = Img.Height
+                sMaxHeight = Img.Height
 
                 Dim Map As New Bitmap(Img.Width, Img.Height, System.Drawing.Imaging.PixelFormat.Format32bppArgb)
                 Dim g As Graphics = Graphics.FromImage(Map)
@@ -388,7 +388,7 @@ Partial Public Class upload_aspx
                     Dim f As Font
                     Dim ss As Brush
 
-                    If sMaxWidth < nSYWZMinWidth Or sMaxHeigth < nSYWZMinHeight Then
+                    If sMaxWidth < nSYWZMinWidth Or sMaxHeight < nSYWZMinHeight Then
                         g.Dispose()
                         Img.Dispose()
                         Map.Dispose()
@@ -396,7 +396,7 @@ Partial Public Class upload_aspx
                     End If
 
                     sx = getSYPosX(nSYWZPosition, sMaxWidth, (nSYWZTextWidth + nSYShadowOffset), nSYWZPaddingH)
-                    sy = getSYPosY(nSYWZPosition, sMaxHeigth, (nSYWZTextHeight + nSYShadowOffset), nSYWZPaddingV)
+                    sy = getSYPosY(nSYWZPosition, sMaxHeight, (nSYWZTextHeight + nSYShadowOffset), nSYWZPaddingV)
                     f = New Font(sSYFontName, nSYFontSize, GraphicsUnit.Pixel)
                     ss = New SolidBrush(ColorTranslator.FromHtml("#" & sSYShadowColor))
                     g.DrawString(sSYText, f, ss, (sx + nSYShadowOffset), (sy + nSYShadowOffset))
@@ -406,14 +406,14 @@ Partial Public Class upload_aspx
 
                 If nSYTPFlag = 1 Then
                     '透明水印
-                    If sMaxWidth < nSYTPMinWidth Or sMaxHeigth < nSYTPMinHeight Then
+                    If sMaxWidth < nSYTPMinWidth Or sMaxHeight < nSYTPMinHeight Then
                         g.Dispose()
                         Img.Dispose()
                         Map.Dispose()
                         Exit Sub
                     End If
                     sx = getSYPosX(nSYTPPosition, sMaxWidth, nSYTPImageWidth, nSYTPPaddingH)
-                    sy = getSYPosY(nSYTPPosition, sMaxHeigth, nSYTPImageHeight, nSYTPPaddingV)
+                    sy = getSYPosY(nSYTPPosition, sMaxHeight, nSYTPImageHeight, nSYTPPaddingV)
 
                     Dim colorItems(4)() As Single
                     colorItems(0) = New Single() {1, 0, 0, 0, 0}
@@ -444,13 +444,13 @@ Partial Public Class upload_aspx
                 If nSYWZFlag = 1 Then
                     Jpeg.Open(s_Path & s_File)
                     sMaxWidth = Jpeg.OriginalWidth
-                    sMaxHeigth = Jpeg.OriginalHeight
-                    If sMaxWidth < nSYWZMinWidth Or sMaxHeigth < nSYWZMinHeight Then
+                    sMaxHeight = Jpeg.OriginalHeight
+                    If sMaxWidth < nSYWZMinWidth Or sMaxHeight < nSYWZMinHeight Then
                         Exit Sub
                     End If
 
                     sx = getSYPosX(nSYWZPosition, sMaxWidth, (nSYWZTextWidth + nSYShadowOffset), nSYWZPaddingH)
-                    sy = getSYPosY(nSYWZPosition, sMaxHeigth, (nSYWZTextHeight + nSYShadowOffset), nSYWZPaddingV)
+                    sy = getSYPosY(nSYWZPosition, sMaxHeight, (nSYWZTextHeight + nSYShadowOffset), nSYWZPaddingV)
 
                     Jpeg.Canvas.Font.Color = CInt("&H" & sSYFontColor)
                     Jpeg.Canvas.Font.Family = sSYFontName
@@ -467,14 +467,14 @@ Partial Public Class upload_aspx
                     '透明水印
                     Jpeg.Open(s_Path & s_File)
                     sMaxWidth = Jpeg.OriginalWidth
-                    sMaxHeigth = Jpeg.OriginalHeight
+                    sMaxHeight = Jpeg.OriginalHeight
 
-                    If sMaxWidth < nSYTPMinWidth Or sMaxHeigth < nSYTPMinHeight Then
+                    If sMaxWidth < nSYTPMinWidth Or sMaxHeight < nSYTPMinHeight Then
                         Exit Sub
                     End If
 
                     sx = getSYPosX(nSYTPPosition, sMaxWidth, nSYTPImageWidth, nSYTPPaddingH)
-                    sy = getSYPosY(nSYTPPosition, sMaxHeigth, nSYTPImageHeight, nSYTPPaddingV)
+                    sy = getSYPosY(nSYTPPosition, sMaxHeight, nSYTPImageHeight, nSYTPPaddingV)
 
                     If nSLTSYObject = 1 Then
                         Jpeg2 = Server.CreateObject("Persits.Jpeg")
@@ -1820,9 +1820,9 @@ Partial Public Class upload_aspx
 
     '*************************************************
     '** 名称: SaveToFileService
-    '** 传入参数: s_SaveFielName 保存的文件名(不用路径)
+    '** 传入参数: s_SaveFileName 保存的文件名(不用路径)
     '*************************************************
-    Private Function SaveToFileService(ByVal s_SaveFielName As String, ByRef o_err As Integer) As String
+    Private Function SaveToFileService(ByVal s_SaveFileName As String, ByRef o_err As Integer) As String
         Dim localPath As String
 
         If f_FileService Is Nothing Then
@@ -1830,7 +1830,7 @@ Partial Public Class upload_aspx
         End If
 
         '增加本地保存功能，保存在local_path
-        localPath = sUploadDir + s_SaveFielName
+        localPath = sUploadDir + s_SaveFileName
         SaveToFileService = f_FileService.UploadFile(Request, "VALRELIO.WebEditor.UploadFile", "", localPath, "", "", o_err)
         '未产生错误时删除本地文件
         If SaveToFileService <> Nothing Then
@@ -1873,12 +1873,12 @@ Partial Public Class upload_aspx
             dataBasePath = System.AppDomain.CurrentDomain.BaseDirectory
         End If
         Dim uploadPath As Object = GetValrelioEWebEditorContentPath().Replace("/", Path.DirectorySeparatorChar)
-        Dim path33 As Object = Path.Combine(dataBasePath, uploadPath)
+        Dim fullUploadPath As Object = Path.Combine(dataBasePath, uploadPath)
 
-        If Not (Directory.Exists(path33)) Then
-            Directory.CreateDirectory(path33)
+        If Not (Directory.Exists(fullUploadPath)) Then
+            Directory.CreateDirectory(fullUploadPath)
         End If
-        Return path33
+        Return fullUploadPath
     End Function
 #End Region
 
