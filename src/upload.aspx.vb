@@ -126,8 +126,6 @@ Partial Public Class upload_aspx
 
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim sAct As String
-
         sAction = UCase(Trim(Request.QueryString("action")))
 
         If InitUpload() = False Then
@@ -138,8 +136,7 @@ Partial Public Class upload_aspx
             Exit Sub
         End If
 
-        sAct = sAction
-        Select Case sAct
+        Select Case sAction
             Case "LOCAL"
                 DoLocal()
             Case "REMOTE"
@@ -1780,7 +1777,7 @@ Partial Public Class upload_aspx
 
     Private Sub DelFile(ByVal s_MapFile)
         On Error Resume Next
-        System.IO.File.Delete(CType(s_MapFile, String))
+        System.IO.File.Delete(s_MapFile)
     End Sub
 
     Private Function IsFileExists(ByVal s_MapFile As String) As Boolean
