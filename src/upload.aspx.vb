@@ -1110,20 +1110,20 @@ Partial Public Class upload_aspx
                         If sFileNameSameFix <> "" Then
                             If IsFileExists(sUploadDir & sFileName) = True Then
                                 '存在了该名称文件，用sFileNameSameFix的模板来生成一个新名称
-                                sFileName = Replace(sFileNameSameFix, "{time}", sTmpFileName, 1, -1, 1)
+                                sFileName = Replace(sFileNameSameFix, "{time}", sTmpFileName, 1, -1, CompareMethod.Text)
                                 If InStr(sFileName, "{sn}") > 0 Then
                                     i = 0
                                     Do While True
                                         i = i + 1
-                                        ssFileName = Replace(sFileName, "{sn}", i, 1, -1, 1)
-                                        ssFileName = Replace(ssFileName, "{name}", sOriginalFileNamePre, 1, -1, 1)
+                                        ssFileName = Replace(sFileName, "{sn}", i, 1, -1, CompareMethod.Text)
+                                        ssFileName = Replace(ssFileName, "{name}", sOriginalFileNamePre, 1, -1, CompareMethod.Text)
                                         If IsFileExists(sUploadDir & ssFileName & "." & s_Ext) = False Then
                                             sFileName = ssFileName
                                             Exit Do
                                         End If
                                     Loop
                                 Else
-                                    sFileName = Replace(sFileName, "{name}", sOriginalFileNamePre, 1, -1, 1)
+                                    sFileName = Replace(sFileName, "{name}", sOriginalFileNamePre, 1, -1, CompareMethod.Text)
                                 End If
                                 sFileName = sFileName & "." & s_Ext
                             End If
@@ -1676,13 +1676,13 @@ Partial Public Class upload_aspx
                     sOriginalFileName = sOriginalFileName & Mid(aRemoteExt(i), InStrRev(aRemoteExt(i), "/") + 1)
                     sSaveFileName = sSaveFileName & sThisFileName
                     sPathFileName = sPathFileName & sFSPathFileName
-                    ReplaceRemoteUrl = Replace(ReplaceRemoteUrl, aRemoteExt(i), sFSPathFileName, 1, -1, 1)
+                    ReplaceRemoteUrl = Replace(ReplaceRemoteUrl, aRemoteExt(i), sFSPathFileName, 1, -1, CompareMethod.Text)
 
                 Else
                     sOriginalFileName = sOriginalFileName & Mid(aRemoteExt(i), InStrRev(aRemoteExt(i), "/") + 1)
                     sSaveFileName = sSaveFileName & sThisFileName
                     sPathFileName = sPathFileName & sContentPath & sThisFileName
-                    ReplaceRemoteUrl = Replace(ReplaceRemoteUrl, aRemoteExt(i), sContentPath & sThisFileName, 1, -1, 1)
+                    ReplaceRemoteUrl = Replace(ReplaceRemoteUrl, aRemoteExt(i), sContentPath & sThisFileName, 1, -1, CompareMethod.Text)
                 End If
 
             End If
